@@ -40,11 +40,12 @@ Module Program
                                 g.GCommand($"CD {position - prev}", True)
                             Catch ex As Exception
                                 ' This branch is the full-buffer case (-10000 with TC1 code 32).
-                                ' DT changes from -1 to 1 only the first time, and the loop pauses
-                                ' 500 ms.
+                                ' DT changes from -1 to 1 only the first time, the loop pauses
+                                ' 500 ms, then the same step is sent again.
                                 If ex.Message.StartsWith("-10000") And g.GCommand("TC1", True).StartsWith("32") Then
                                     If CInt(Single.Parse(g.GCommand("MG_DT", True))) = -1 Then g.GCommand("DT 1", True)
                                     Thread.Sleep(500)
+                                    Continue While
                                 Else
                                     Throw
                                 End If
@@ -61,8 +62,9 @@ Module Program
                 Console.WriteLine(ex.Message)
             End Try
 
-            ' Waits until _CM climbs back to the value read before any step was sent, so MO comes
-            ' only afterwards.
+            ' A recording that never filled the buffer is played here. Then waits until _CM climbs
+            ' back to the value read before any step was sent, so MO comes only afterwards.
+            If CInt(Single.Parse(g.GCommand("MG_DT", True))) = -1 Then g.GCommand("DT 1", True)
             While CInt(Single.Parse(g.GCommand("MG_CM", True))) < old_cm
                 Thread.Sleep(500)
             End While
