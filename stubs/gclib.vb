@@ -1,7 +1,8 @@
 ' Stand-in for Galil's gclib and the motion controller behind it, neither of which can be had
-' here. It keeps the state of one axis in contour mode and answers, from that state, only the
-' commands that Program.vb sends. Each command it receives goes to standard error, and GClose
-' writes the axis position on a last line.
+' here. Its controller answers only at this machine, 127.0.0.1 or localhost. It keeps the state
+' of one axis in contour mode and answers, from that state, only the commands that Program.vb
+' sends. Each command it receives goes to standard error, and GClose writes the axis position on
+' a last line.
 Public Class gclib
     Private Const BufferSize As Integer = 511
     Private ReadOnly clock As Stopwatch = Stopwatch.StartNew()
@@ -11,13 +12,19 @@ Public Class gclib
     Private played As Double
     Private position As Integer
     Private lastError As String = "0 No error"
+    Private open As Boolean
 
     Public Sub GOpen(address As String)
+        If address <> "127.0.0.1" AndAlso address <> "localhost" Then
+            Throw New Exception($"no controller answers at {address}")
+        End If
+        open = True
     End Sub
 
     ' Answers always come back trimmed, as Program.vb asks for them.
     Public Function GCommand(command As String, trim As Boolean) As String
         Console.Error.WriteLine(command)
+        If Not open Then Throw New Exception("no controller is open")
         Play()
         Dim words = command.Split(" "c)
         Select Case words(0)

@@ -11,6 +11,7 @@ Module Program
 
         Dim g As New gclib
         Dim old_cm As Integer
+        Dim exitCode As Integer
 
         Try
             g.GOpen(args(0))
@@ -33,6 +34,7 @@ Module Program
                         Dim position As Integer = Integer.Parse(line)
                         If Not prev.HasValue Then
                             prev = position
+                            line = reader.ReadLine()
                         Else
                             Try
                                 ' Each step is the difference between two consecutive recorded
@@ -42,7 +44,7 @@ Module Program
                                 ' This branch is the full-buffer case (-10000 with TC1 code 32).
                                 ' DT changes from -1 to 1 only the first time, the loop pauses
                                 ' 500 ms, then the same step is sent again.
-                                If ex.Message.StartsWith("-10000") And g.GCommand("TC1", True).StartsWith("32") Then
+                                If ex.Message.StartsWith("-10000") AndAlso g.GCommand("TC1", True).StartsWith("32") Then
                                     If CInt(Single.Parse(g.GCommand("MG_DT", True))) = -1 Then g.GCommand("DT 1", True)
                                     Thread.Sleep(500)
                                     Continue While
@@ -60,6 +62,7 @@ Module Program
                 ' below still runs.
                 Console.WriteLine("Failed to open positions.txt")
                 Console.WriteLine(ex.Message)
+                exitCode = 1
             End Try
 
             ' A recording that never filled the buffer is played here. Then waits until _CM climbs
@@ -75,14 +78,20 @@ Module Program
             Else
                 Console.WriteLine(ex.Message)
             End If
+            exitCode = 1
         End Try
 
         'End contour mode and turn off the motor
-        g.GCommand($"CD 0=0", True)
-        g.GCommand("MO", True)
+        Try
+            g.GCommand($"CD 0=0", True)
+            g.GCommand("MO", True)
+        Catch ex As Exception
+            Console.WriteLine(ex.Message)
+            exitCode = 1
+        End Try
         g.GClose()
 
-        Return 0
+        Return exitCode
     End Function
 
 End Module

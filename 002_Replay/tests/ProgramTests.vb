@@ -48,13 +48,19 @@ Public Class ProgramTests
         File.WriteAllLines("positions.txt", {"100", "130", "90", "250"})
 
         Assert.Equal(0, Record("127.0.0.1"))
-        Assert.Equal({"CD 0", "CD 30", "CD -40", "CD 160"}, ControllerLines().Where(Function(l) l.StartsWith("CD ") AndAlso l <> "CD 0=0"))
+        Assert.Equal({"CD 30", "CD -40", "CD 160"}, ControllerLines().Where(Function(l) l.StartsWith("CD ") AndAlso l <> "CD 0=0"))
         Assert.Equal("axis A at 150", ControllerLines().Last())
     End Sub
 
     <Fact>
-    Public Sub WithoutPositionsStillTurnsTheMotorOffAndWithWrongArgumentsPrintsUsage()
-        Assert.Equal(0, Record("127.0.0.1"))
+    Public Sub WithoutControllerOrPositionsFailsButClosesAndWithWrongArgumentsPrintsUsage()
+        File.WriteAllLines("positions.txt", {"100", "130"})
+        Assert.Equal(1, Record("controller.invalid"))
+        Assert.Contains("no controller answers at controller.invalid", output.ToString())
+        Assert.Equal("axis A at 0", ControllerLines().Last())
+
+        File.Delete("positions.txt")
+        Assert.Equal(1, Record("127.0.0.1"))
         Assert.Contains("Failed to open positions.txt", output.ToString())
         Assert.Contains("MO", ControllerLines())
 
