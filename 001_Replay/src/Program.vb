@@ -132,7 +132,7 @@ Module Program
                     Dim dirName = Path.GetFileName(dir)
                     ' Only folders whose whole name is digits count as frame folders; any other
                     ' folder stays in replay_zip.
-                    If Path.GetFileName(dir).All(Function(c) Char.IsDigit(c)) Then
+                    If dirName.All(Function(c) Char.IsDigit(c)) Then
                         Dim destPath = Path.Combine(videoDir, dirName)
                         ' The move cannot collide, because videoDir was created empty in this run.
                         Directory.Move(dir, destPath)
