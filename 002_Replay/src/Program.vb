@@ -73,7 +73,7 @@ Module Program
             End While
 
         Catch ex As Exception
-            If (ex.Message.StartsWith("-10000")) Then
+            If ex.Message.StartsWith("-10000") Then
                 Console.WriteLine(g.GCommand("TC1", True))
             Else
                 Console.WriteLine(ex.Message)
@@ -83,7 +83,7 @@ Module Program
 
         'End contour mode and turn off the motor
         Try
-            g.GCommand($"CD 0=0", True)
+            g.GCommand("CD 0=0", True)
             g.GCommand("MO", True)
         Catch ex As Exception
             Console.WriteLine(ex.Message)
