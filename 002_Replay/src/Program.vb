@@ -20,7 +20,6 @@ Module Program
             g.GCommand("DT -1", True)
 
             old_cm = CInt(Single.Parse(g.GCommand("MG_CM", True)))
-            Dim start_seconds As Integer = DateTime.Now.Second
 
             ' Read contents of positions.txt, line by line
             Try
